@@ -23,8 +23,8 @@ Public Class frmMain
         End Function
     End Class
 
-    Private Const updateUrl As String = "https://updates.example/File_Update/Smartphone_update/update.zip"
-    Private Const CheckUrl As String = "https://updates.example/File_Update/Smartphone_update/version.php"
+    Private ReadOnly updateUrl As String = System.Configuration.ConfigurationManager.AppSettings("updateUrl")
+    Private ReadOnly CheckUrl As String = System.Configuration.ConfigurationManager.AppSettings("CheckUrl")
     Private downloadStartTime As Date
     Private isUpdating As Boolean
     Private expectedRelease As String

@@ -1,0 +1,111 @@
+Imports System.Net.Sockets
+Imports System.Threading
+Imports AutoUpdate
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' The update job through frmMain, in-process, against the stub update server and the stand-in main program.
+Public Class UpdateTests
+    Implements IDisposable
+
+    Private Const Port As Integer = 18481
+    Private Const MainExe As String = "CyvivelProject V 2.0.0.exe"
+    Private ReadOnly outputFolder As String = Application.StartupPath
+    Private ReadOnly package As String = Path.Combine(Application.StartupPath, "package")
+    Private ReadOnly workFolder As String = Path.Combine(Path.GetTempPath(), "autoupdate-tests-" & Guid.NewGuid().ToString("N"))
+    Private server As Process
+
+    ' The server's version for the stand-in's file version year.month.day.build, in the form ReleaseFileVersion reads.
+    Private Function PackageVersion() As String
+        Dim info As FileVersionInfo = FileVersionInfo.GetVersionInfo(Path.Combine(package, MainExe))
+        Return $"V {info.FileMajorPart:0000}-{info.FileMinorPart:00}-{info.FileBuildPart:00}.{info.FilePrivatePart}"
+    End Function
+
+    Private Sub StartServer(folder As String, version As String)
+        server = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(outputFolder, "UpdateServer.exe")}"" {Port} ""{folder}"" ""{version}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        server.StandardOutput.ReadLine()
+    End Sub
+
+    Private Function Run(fileName As String, arguments As String) As Integer
+        Using p As Process = Process.Start(New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False})
+            p.WaitForExit()
+            Return p.ExitCode
+        End Using
+    End Function
+
+    Private Function ShowForm() As frmMain
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Dim form As New frmMain()
+        form.Show()
+        Application.DoEvents()
+        Return form
+    End Function
+
+    ' Runs the update job as the button does; a question shown is answered with answer. Returns the status shown with the question.
+    Private Function RunUpdate(form As frmMain, answer As DialogResult) As String
+        Dim status As String = Nothing
+        Using timer As New System.Windows.Forms.Timer() With {.Interval = 200}
+            AddHandler timer.Tick, Sub()
+                                       For Each other As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                           If other IsNot form Then
+                                               status = form.Controls("lblStatus").Text
+                                               other.DialogResult = answer
+                                           End If
+                                       Next
+                                   End Sub
+            timer.Start()
+            Dim job As Task = form.CheckForUpdatesAsync()
+            Dim deadline As Date = Date.Now.AddSeconds(30)
+            While Not job.IsCompleted AndAlso Date.Now < deadline
+                Application.DoEvents()
+                Thread.Sleep(10)
+            End While
+        End Using
+        Return status
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If server IsNot Nothing Then server.Kill() : server.WaitForExit()
+        For Each form As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            form.Dispose()
+        Next
+        For Each name As String In {MainExe, "version.txt", "update.zip", "notes.txt"}
+            File.Delete(Path.Combine(outputFolder, name))
+        Next
+        If Directory.Exists(workFolder) Then Directory.Delete(workFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub OpensIdleWhileTheLicenceIsRefused()
+        Dim form As frmMain = ShowForm()
+        For i As Integer = 1 To 50
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Next
+
+        Assert.NotNull(form.Icon)
+        Assert.Equal(5, form.Controls.Count)
+        Assert.True(form.Controls("cmdUpdateCheck").Enabled)
+        Assert.Equal("Status", form.Controls("lblStatus").Text)
+        Assert.Equal(0, CType(form.Controls("ProgressBar1"), ProgressBar).Value)
+        Assert.False(File.Exists(Path.Combine(outputFolder, "update.zip")))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateInstallsTheMainProgramAndAsksToOpenIt()
+        StartServer(package, PackageVersion())
+        Dim form As frmMain = ShowForm()
+        Dim fileSize As Control = form.Controls("lblFileSize")
+        Dim progress As ProgressBar = form.Controls("ProgressBar1")
+
+        Dim status As String = RunUpdate(form, DialogResult.No)
+
+        Assert.Equal("Extraction complete.", status)
+        Assert.StartsWith("File Size: ", fileSize.Text)
+        Assert.Equal(100, progress.Value)
+        Assert.True(File.Exists(Path.Combine(outputFolder, MainExe)))
+        Assert.Equal(PackageVersion(), File.ReadAllText(Path.Combine(outputFolder, "version.txt")))
+        Assert.False(File.Exists(Path.Combine(outputFolder, "update.zip")))
+        Assert.True(form.IsDisposed)
+    End Sub
+End Class
