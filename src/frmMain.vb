@@ -228,7 +228,7 @@ Public Class frmMain
 
         If lblStatus.Text = "Extraction complete." Then
             If MsgBox("อัพเดทโปรแกรมสำเร็จ ต้องการเปิดโปรแกรมใช่หรือไม่ ?", MsgBoxStyle.Question + MsgBoxStyle.YesNo) = vbYes Then
-                Process.Start(Application.StartupPath & "\CyvivelProject V 2.0.0.exe")
+                Process.Start(System.IO.Path.Combine(Application.StartupPath, "CyvivelProject V 2.0.0.exe"))
                 Application.Exit()
             Else
                 Application.Exit()
@@ -318,7 +318,7 @@ Public Class frmMain
         End Try
 
         Using mainProcess
-            Dim exited = Await Task.Run(Function() mainProcess.WaitForExit(30000))
+            Dim exited = Await Task.Run(Function() System.Threading.SpinWait.SpinUntil(Function() mainProcess.HasExited, 30000))
             If Not exited Then
                 Throw New InvalidOperationException("โปรแกรมเดิมยังเปิดอยู่ กรุณาปิดโปรแกรมแล้วกดอัปเดตอีกครั้ง")
             End If

@@ -69,10 +69,12 @@ Public Class UpdateTests
         For Each form As Form In Application.OpenForms.Cast(Of Form).ToArray()
             form.Dispose()
         Next
+        Application.DoEvents()
         For Each name As String In {MainExe, "version.txt", "update.zip", "notes.txt"}
             File.Delete(Path.Combine(outputFolder, name))
         Next
         If Directory.Exists(workFolder) Then Directory.Delete(workFolder, True)
+        Run("pkill", $"-f ""{MainExe}""")
     End Sub
 
     <Fact>
@@ -92,8 +94,9 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub UpdateInstallsTheMainProgramAndAsksToOpenIt()
+    Public Sub UpdateReplacesTheMainProgramAndAsksToOpenIt()
         StartServer(package, PackageVersion())
+        File.WriteAllText(Path.Combine(outputFolder, MainExe), "the old main program")
         Dim form As frmMain = ShowForm()
         Dim fileSize As Control = form.Controls("lblFileSize")
         Dim progress As ProgressBar = form.Controls("ProgressBar1")
@@ -103,9 +106,80 @@ Public Class UpdateTests
         Assert.Equal("Extraction complete.", status)
         Assert.StartsWith("File Size: ", fileSize.Text)
         Assert.Equal(100, progress.Value)
-        Assert.True(File.Exists(Path.Combine(outputFolder, MainExe)))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(package, MainExe)), File.ReadAllBytes(Path.Combine(outputFolder, MainExe)))
         Assert.Equal(PackageVersion(), File.ReadAllText(Path.Combine(outputFolder, "version.txt")))
         Assert.False(File.Exists(Path.Combine(outputFolder, "update.zip")))
         Assert.True(form.IsDisposed)
+    End Sub
+
+    ' No server, a version in another form, a date that does not exist: the job stops before the download.
+    <Theory>
+    <InlineData(Nothing)>
+    <InlineData("2.0.0")>
+    <InlineData("V 2026-02-30")>
+    Public Sub VersionNotGivenOrMalformedFailsTheUpdate(version As String)
+        If version IsNot Nothing Then StartServer(package, version)
+        Dim form As frmMain = ShowForm()
+
+        Assert.Null(RunUpdate(form, DialogResult.No))
+        Assert.StartsWith("Update failed: ", form.Controls("lblStatus").Text)
+        Assert.True(form.Controls("cmdUpdateCheck").Enabled)
+        Assert.False(File.Exists(Path.Combine(outputFolder, "update.zip")))
+    End Sub
+
+    ' A package whose exe has another version than the server's, and one without the exe.
+    <Theory>
+    <InlineData(True, "An unexpected error occurred: ")>
+    <InlineData(False, "Error during extraction: ")>
+    Public Sub PackageThatDoesNotMatchTheServerIsNotInstalled(withExe As Boolean, expected As String)
+        Directory.CreateDirectory(workFolder)
+        File.WriteAllText(Path.Combine(workFolder, "notes.txt"), "update notes")
+        If withExe Then File.Copy(Path.Combine(package, MainExe), Path.Combine(workFolder, MainExe))
+        StartServer(workFolder, "V 2000-01-01")
+        Dim form As frmMain = ShowForm()
+
+        Assert.Null(RunUpdate(form, DialogResult.No))
+        Assert.StartsWith(expected, form.Controls("lblStatus").Text)
+        Assert.True(form.Controls("cmdUpdateCheck").Enabled)
+        Assert.False(File.Exists(Path.Combine(outputFolder, "version.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub YesOpensTheMainProgramFromTheProgramFolder()
+        StartServer(package, PackageVersion())
+
+        Assert.Equal("Extraction complete.", RunUpdate(ShowForm(), DialogResult.Yes))
+        Assert.Equal(0, Run("timeout", "20 xdotool search --sync --name ""Main program stand-in"""))
+    End Sub
+
+    ' The real AutoUpdate.exe, started by the main program with its process id, updates only once that process has ended.
+    <Fact>
+    Public Sub WaitPidUpdatesOnlyAfterThatProcessHasEnded()
+        StartServer(package, PackageVersion())
+        Directory.CreateDirectory(workFolder)
+        For Each file As String In Directory.GetFiles(outputFolder, "*.dll").Concat({Path.Combine(outputFolder, "AutoUpdate.exe")})
+            IO.File.Copy(file, Path.Combine(workFolder, Path.GetFileName(file)))
+        Next
+        File.Copy(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, Path.Combine(workFolder, "AutoUpdate.exe.config"))
+        Dim versionFile As String = Path.Combine(workFolder, "version.txt")
+        Dim mainProgram As Process = Process.Start("sleep", "60")
+        Dim updater As Process = Process.Start("mono", $"""{Path.Combine(workFolder, "AutoUpdate.exe")}"" --wait-pid {mainProgram.Id}")
+        Try
+            Assert.Equal(0, Run("timeout", "20 xdotool search --sync --name ^AutoUpdate$ sleep 1 key --window %1 space"))
+            Thread.Sleep(3000)
+            Assert.False(File.Exists(versionFile))
+
+            mainProgram.Kill()
+            mainProgram.WaitForExit()
+            Dim deadline As Date = Date.Now.AddSeconds(20)
+            While Not File.Exists(versionFile) AndAlso Date.Now < deadline
+                Thread.Sleep(100)
+            End While
+            Assert.Equal(PackageVersion(), File.ReadAllText(versionFile))
+        Finally
+            updater.Kill()
+            updater.WaitForExit()
+            If Not mainProgram.HasExited Then mainProgram.Kill()
+        End Try
     End Sub
 End Class
