@@ -1,7 +1,3 @@
-Imports System.Net.Sockets
-Imports System.Threading
-Imports AutoUpdate
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' The update job through frmMain, in-process, against the stub update server and the stand-in main program.
