@@ -26,6 +26,7 @@ Public Class frmMain
     Private ReadOnly updateUrl As String = System.Configuration.ConfigurationManager.AppSettings("updateUrl")
     Private ReadOnly CheckUrl As String = System.Configuration.ConfigurationManager.AppSettings("CheckUrl")
     Private downloadStartTime As Date
+    Private lastBytesReceived As Long
     Private isUpdating As Boolean
     Private expectedRelease As String
 
@@ -72,6 +73,7 @@ Public Class frmMain
             lblDownloadSpeed.Text = "Speed: 0 B/s"
             lblFileSize.Text = "File Size: -"
             downloadStartTime = DateTime.Now
+            lastBytesReceived = 0
 
             Await DownloadUpdateAsync()
             ExtractUpdate()
@@ -129,17 +131,19 @@ Public Class frmMain
         Dim currentTime As DateTime = DateTime.Now
         Dim elapsedTime As TimeSpan = currentTime - downloadStartTime
         Dim bytesReceived As Double = 0
-        If elapsedTime.TotalSeconds > 0 Then bytesReceived = e.BytesReceived / elapsedTime.TotalSeconds
+        If elapsedTime.TotalSeconds > 0 Then bytesReceived = (e.BytesReceived - lastBytesReceived) / elapsedTime.TotalSeconds
         lblDownloadSpeed.Text = $"Speed: {FormatBytes(bytesReceived)}/s"
 
         ' Display file size
         lblFileSize.Text = $"File Size: {FormatBytes(e.TotalBytesToReceive)}"
 
         downloadStartTime = currentTime ' Update start time for the next interval
+        lastBytesReceived = e.BytesReceived
     End Sub
     Private Sub ExtractUpdate()
         ' Use the application's startup path as the target directory
         Dim targetDirectory As String = Application.StartupPath
+        Dim stagingDirectory As String = System.IO.Path.Combine(targetDirectory, "update")
 
         Try
             ' Create a new Zip object
@@ -159,18 +163,20 @@ Public Class frmMain
             End If
 
             lblStatus.Text = "Extraction Update."
-            ' Unzip the contents into the target directory
-            Dim numFilesUnzipped As Integer = zip.Unzip(targetDirectory)
+            ' Unzip the contents into the staging directory, checked before they go into the target directory
+            If Directory.Exists(stagingDirectory) Then Directory.Delete(stagingDirectory, True)
+            Dim numFilesUnzipped As Integer = zip.Unzip(stagingDirectory)
 
             ' Check if the unzip operation was successful
             If numFilesUnzipped < 0 Then
                 Application.DoEvents()
                 Debug.WriteLine(zip.LastErrorText)
                 lblStatus.Text = zip.LastErrorText
+                zip.CloseZip()
             Else
                 Application.DoEvents()
                 zip.CloseZip()
-                Dim updatedExecutablePath As String = System.IO.Path.Combine(targetDirectory, "CyvivelProject V 2.0.0.exe")
+                Dim updatedExecutablePath As String = System.IO.Path.Combine(stagingDirectory, "CyvivelProject V 2.0.0.exe")
                 If Not File.Exists(updatedExecutablePath) Then
                     Throw New FileNotFoundException("ไม่พบไฟล์โปรแกรมหลังอัปเดต")
                 End If
@@ -181,6 +187,8 @@ Public Class frmMain
                     Throw New InvalidDataException("เวอร์ชันไฟล์โปรแกรมในชุดอัปเดตไม่ตรงกับเซิร์ฟเวอร์ กรุณาติดต่อผู้ดูแล")
                 End If
 
+                DirectoryCopy(stagingDirectory, targetDirectory, True)
+                Directory.Delete(stagingDirectory, True)
                 File.WriteAllText(System.IO.Path.Combine(targetDirectory, "version.txt"), expectedRelease, New System.Text.UTF8Encoding(False))
 
                 lblStatus.Text = "Extraction complete."
@@ -292,7 +300,7 @@ Public Class frmMain
             Catch ex As Exception
                 ' Handle exceptions and provide user feedback
                 Console.WriteLine("Error getting latest version: " & ex.Message)
-                Return String.Empty
+                Throw
             End Try
         End Using
     End Function

@@ -70,6 +70,7 @@ Public Class UpdateTests
             File.Delete(Path.Combine(outputFolder, name))
         Next
         If Directory.Exists(workFolder) Then Directory.Delete(workFolder, True)
+        If Directory.Exists(Path.Combine(outputFolder, "update")) Then Directory.Delete(Path.Combine(outputFolder, "update"), True)
         Run("pkill", $"-f ""{MainExe}""")
     End Sub
 
@@ -108,22 +109,23 @@ Public Class UpdateTests
         Assert.True(form.IsDisposed)
     End Sub
 
-    ' No server, a version in another form, a date that does not exist: the job stops before the download.
+    ' No server, a version in another form, a date that does not exist: the job stops before the download and shows why.
     <Theory>
-    <InlineData(Nothing)>
-    <InlineData("2.0.0")>
-    <InlineData("V 2026-02-30")>
-    Public Sub VersionNotGivenOrMalformedFailsTheUpdate(version As String)
+    <InlineData(Nothing, "Connection refused")>
+    <InlineData("2.0.0", "รูปแบบเวอร์ชันบนเซิร์ฟเวอร์ไม่ถูกต้อง")>
+    <InlineData("V 2026-02-30", "วันที่เวอร์ชันไม่ถูกต้อง")>
+    Public Sub VersionNotGivenOrMalformedFailsTheUpdate(version As String, cause As String)
         If version IsNot Nothing Then StartServer(package, version)
         Dim form As frmMain = ShowForm()
 
         Assert.Null(RunUpdate(form, DialogResult.No))
         Assert.StartsWith("Update failed: ", form.Controls("lblStatus").Text)
+        Assert.Contains(cause, form.Controls("lblStatus").Text)
         Assert.True(form.Controls("cmdUpdateCheck").Enabled)
         Assert.False(File.Exists(Path.Combine(outputFolder, "update.zip")))
     End Sub
 
-    ' A package whose exe has another version than the server's, and one without the exe.
+    ' A package whose exe has another version than the server's, and one without the exe: the program folder keeps what it had.
     <Theory>
     <InlineData(True, "An unexpected error occurred: ")>
     <InlineData(False, "Error during extraction: ")>
@@ -132,12 +134,15 @@ Public Class UpdateTests
         File.WriteAllText(Path.Combine(workFolder, "notes.txt"), "update notes")
         If withExe Then File.Copy(Path.Combine(package, MainExe), Path.Combine(workFolder, MainExe))
         StartServer(workFolder, "V 2000-01-01")
+        File.WriteAllText(Path.Combine(outputFolder, MainExe), "the old main program")
         Dim form As frmMain = ShowForm()
 
         Assert.Null(RunUpdate(form, DialogResult.No))
         Assert.StartsWith(expected, form.Controls("lblStatus").Text)
         Assert.True(form.Controls("cmdUpdateCheck").Enabled)
         Assert.False(File.Exists(Path.Combine(outputFolder, "version.txt")))
+        Assert.Equal("the old main program", File.ReadAllText(Path.Combine(outputFolder, MainExe)))
+        Assert.False(File.Exists(Path.Combine(outputFolder, "notes.txt")))
     End Sub
 
     <Fact>
