@@ -130,9 +130,9 @@ Public Class frmMain
         ' Calculate download speed and update the label
         Dim currentTime As DateTime = DateTime.Now
         Dim elapsedTime As TimeSpan = currentTime - downloadStartTime
-        Dim bytesReceived As Double = 0
-        If elapsedTime.TotalSeconds > 0 Then bytesReceived = (e.BytesReceived - lastBytesReceived) / elapsedTime.TotalSeconds
-        lblDownloadSpeed.Text = $"Speed: {FormatBytes(bytesReceived)}/s"
+        Dim bytesPerSecond As Double = 0
+        If elapsedTime.TotalSeconds > 0 Then bytesPerSecond = (e.BytesReceived - lastBytesReceived) / elapsedTime.TotalSeconds
+        lblDownloadSpeed.Text = $"Speed: {FormatBytes(bytesPerSecond)}/s"
 
         ' Display file size
         lblFileSize.Text = $"File Size: {FormatBytes(e.TotalBytesToReceive)}"
