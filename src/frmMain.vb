@@ -292,8 +292,8 @@ Public Class frmMain
     Private Function GetLatestVersion() As String
         Using webClient As New NoCacheWebClient()
             Try
-                Dim downloadUrlNoCache As String = CheckUrl & If(CheckUrl.Contains("?"), "&", "?") & "t=" & DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
-                Dim responseVersion As String = webClient.DownloadString(downloadUrlNoCache)
+                Dim checkUrlNoCache As String = CheckUrl & If(CheckUrl.Contains("?"), "&", "?") & "t=" & DateTimeOffset.UtcNow.ToUnixTimeMilliseconds().ToString()
+                Dim responseVersion As String = webClient.DownloadString(checkUrlNoCache)
                 Dim jsonObject As JObject = JObject.Parse(responseVersion)
                 Dim versionValue As String = jsonObject("version").ToString()
                 Return versionValue
